@@ -69,13 +69,13 @@ Public NotInheritable Class DShow_FilterWrapperObject
     Dim _
         DeviceID As Integer,
         Ref_Moniker As IMoniker,
-        _TypeOf_RefMoniker As FilterCategory
+        _TypeOf_RefMoniker As Guid
 
     Public _MyRoot As Object
 
     Dim DeviceDescription As String
 
-    Public ReadOnly Property TypeOf_RefMoniker As FilterCategory
+    Public ReadOnly Property TypeOf_RefMoniker As Guid
         Get
             Return _TypeOf_RefMoniker
         End Get
@@ -142,7 +142,7 @@ Public NotInheritable Class DShow_FilterWrapperObject
         _MyRoot = MyRoot
         Me.DeviceID = HardwareIndex
         Me.Ref_Moniker = HardwareMoniker
-        Me._TypeOf_RefMoniker = Me.TypeOf_RefMoniker
+        Me._TypeOf_RefMoniker = typeOfMoniker
 
         Dim hr As Integer
         Dim pbag As IPropertyBag = Nothing
@@ -244,7 +244,6 @@ Public NotInheritable Class DShow_FilterWrapperObject
         ' The key is the index of the item just added, so dictM maps each combo entry to its media
         ' type.
         fCDialog.dictM.Add(fCDialog.ComboBox1.Items.Count - 1, pMediaType)
-        DsUtils.FreeAMMediaType(pMediaType)
 
         'At this point pConfig was used to obtain current pin Width e Height.
         'pConfig will be used to load Pin format collection into fCDialog object. Return values to GetResMediatype are converted to string into fCDialog Combobox collection.
@@ -281,12 +280,14 @@ Public NotInheritable Class DShow_FilterWrapperObject
         Marshal.ReleaseComObject(_UnknownInterface)
         Marshal.ReleaseComObject(pConfig)
         Marshal.ReleaseComObject(_UnknownPin)
+        DsUtils.FreeAMMediaType(pMediaType)
 
         Vih = Nothing
         Marshal.ReleaseComObject(pEnum)
         ' Clear Media type array
         Array.Clear(tmpMediaType, 0, tmpMediaType.Length)
         tmpMediaType = Nothing
+        Return True
     End Function
 
 #Region "Configure Dataset"

@@ -1,0 +1,17 @@
+/* Stand-in for OleCreatePropertyFrame of Windows' oleaut32, which this machine lacks: it shows no
+   frame, prints one line with the caption and the numbers of objects and pages it was given, and
+   returns S_OK. Built to liboleaut32.so beside the library by src/DirectShowLib.vbproj. */
+#include <stdio.h>
+#include <stdint.h>
+
+int OleCreatePropertyFrame(void *hwndOwner, unsigned x, unsigned y, const uint16_t *caption,
+                           unsigned cObjects, void **ppUnk, unsigned cPages, const void *pPageClsID,
+                           unsigned lcid, unsigned dwReserved, void *pvReserved)
+{
+    printf("Proprietà \"");
+    for (; caption && *caption; caption++)
+        putchar(*caption < 128 ? *caption : '?');
+    printf("\": oggetti %u, pagine %u\n", cObjects, cPages);
+    fflush(stdout);
+    return 0;
+}
