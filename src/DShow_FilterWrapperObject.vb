@@ -8,7 +8,7 @@ Module pInvoke
     '''Creates property frame.
     '''</summary>
     <System.Runtime.InteropServices.DllImportAttribute("oleaut32", CharSet:=System.Runtime.InteropServices.CharSet.Ansi, SetLastError:=True, ExactSpelling:=True, EntryPoint:="OleCreatePropertyFrame")> _
-    Public Function OleCreatePropertyFrame(ByVal hwndOwner As System.IntPtr, ByVal x As Integer, ByVal y As Integer, <System.Runtime.InteropServices.MarshalAsAttribute(System.Runtime.InteropServices.UnmanagedType.LPWStr)> ByVal lpszCaption As String, ByVal cObject As Integer, <System.Runtime.InteropServices.MarshalAsAttribute(System.Runtime.InteropServices.UnmanagedType.Interface)> ByRef ppUnk As Object, ByVal cPage As Integer, ByVal cPageClsID As Integer, ByVal lcid As Integer, ByVal dwReserved As Integer, ByVal pwReserved As System.IntPtr) As Integer
+    Public Function OleCreatePropertyFrame(ByVal hwndOwner As System.IntPtr, ByVal x As Integer, ByVal y As Integer, <System.Runtime.InteropServices.MarshalAsAttribute(System.Runtime.InteropServices.UnmanagedType.LPWStr)> ByVal lpszCaption As String, ByVal cObject As Integer, <System.Runtime.InteropServices.MarshalAsAttribute(System.Runtime.InteropServices.UnmanagedType.Interface)> ByRef ppUnk As Object, ByVal cPage As Integer, ByVal cPageClsID As System.IntPtr, ByVal lcid As Integer, ByVal dwReserved As Integer, ByVal pwReserved As System.IntPtr) As Integer
     End Function
 
     ''' <summary>
@@ -123,6 +123,8 @@ Public NotInheritable Class DShow_FilterWrapperObject
             DsUtils.FreePinInfo(pinfo)
             If IsNothing(pinout) Then
                 Marshal.ReleaseComObject(pPin(0))
+            Else
+                Exit While
             End If
         End While
 
@@ -203,6 +205,7 @@ Public NotInheritable Class DShow_FilterWrapperObject
         ResolutionLabel = CStr(Vih.BmiHeader.Width) & "x" & CStr(Vih.BmiHeader.Height) & "@" & CStr(Vih.BmiHeader.BitCount)
         Marshal.ReleaseComObject(_UnknownInterface)
         Marshal.ReleaseComObject(pConfig)
+        DsUtils.FreeAMMediaType(pMediaType)
 
         Vih = Nothing
 
@@ -262,6 +265,8 @@ Public NotInheritable Class DShow_FilterWrapperObject
                 Marshal.PtrToStructure(tmpMediaType(0).formatPtr, Vih)
                 fCDialog.ComboBox1.Items.Add("(" & Vih.BmiHeader.Width & "x" & Vih.BmiHeader.Height & ") => " & Vih.BmiHeader.BitCount & " bit deepth")
                 fCDialog.dictM.Add(fCDialog.ComboBox1.Items.Count - 1, tmpMediaType(0))
+            Else
+                DsUtils.FreeAMMediaType(tmpMediaType(0))
             End If
         End While
 
@@ -280,7 +285,10 @@ Public NotInheritable Class DShow_FilterWrapperObject
         Marshal.ReleaseComObject(_UnknownInterface)
         Marshal.ReleaseComObject(pConfig)
         Marshal.ReleaseComObject(_UnknownPin)
-        DsUtils.FreeAMMediaType(pMediaType)
+        ' The listed media types are freed, but the one stored on the root object.
+        For Each mt As AMMediaType In fCDialog.dictM.Values
+            If Not mt Is fCDialog.Tag Then DsUtils.FreeAMMediaType(mt)
+        Next
 
         Vih = Nothing
         Marshal.ReleaseComObject(pEnum)
@@ -343,7 +351,6 @@ Public NotInheritable Class DShow_FilterWrapperObject
         Catch
             ' Releasing COM Pointers
             Marshal.ReleaseComObject(_BaseFilter)
-            Marshal.ReleaseComObject(Me.Ref_Moniker)
             MsgBox("Il filtro selezionato non ha opzioni configurabili.", MsgBoxStyle.Information)
             Return False
         End Try
@@ -354,7 +361,7 @@ Public NotInheritable Class DShow_FilterWrapperObject
         Catch
             ' Releasing COM Pointers
             Marshal.ReleaseComObject(_BaseFilter)
-            Marshal.ReleaseComObject(Me.Ref_Moniker)
+            Marshal.ReleaseComObject(_UnknownInterface)
             Return False
         End Try
 
@@ -372,7 +379,7 @@ Public NotInheritable Class DShow_FilterWrapperObject
         Try
             ' The frame is modal and owned by no window; it shows the pages whose CLSIDs GetPages
             ' returned, for one object passed as IUnknown.
-            hr = OleCreatePropertyFrame(IntPtr.Zero, 0, 0, "dspec-setting", 1, ObjectPointer, pCaGuid.cElems, CType(pCaGuid.pElems, Integer), 0, 0, IntPtr.Zero)
+            hr = OleCreatePropertyFrame(IntPtr.Zero, 0, 0, "dspec-setting", 1, ObjectPointer, pCaGuid.cElems, pCaGuid.pElems, 0, 0, IntPtr.Zero)
             DsError.ThrowExceptionForHR(hr)
         Catch
             MsgBox("Il filtro selezionato è compatibile. Se si tratta di un filtro appartenente al Microsoft Media SDK visitare il sito www.msdn.com per informazioni sull'attivazione.", MsgBoxStyle.Information)
@@ -380,6 +387,8 @@ Public NotInheritable Class DShow_FilterWrapperObject
         End Try
 
         'cleaning delle allocazioni precedenti
+        Marshal.FreeCoTaskMem(pCaGuid.pElems)
+        Marshal.ReleaseComObject(ObjectPointer)
         pCaGuid.pElems = Nothing
         pCaGuid = Nothing
         Marshal.ReleaseComObject(_BaseFilter)

@@ -92,6 +92,8 @@ Public Class FilterWrapperTests
         Assert.True(Working(Choose(0, "ButtonOK"), Function() device.ConfigureDevice(DShow_FilterWrapperObject.CDialog_Type_SetResolutionDialog, Guid.Empty)))
         Assert.Equal("320x240@16", device.GetCurrentVideoRes)
         Assert.NotSame(chosen, root._SaveBMI)
+        ' The root keeps the chosen media type with its format block.
+        Assert.Equal(320, Marshal.PtrToStructure(Of VideoInfoHeader)(root._SaveBMI.formatPtr).BmiHeader.Width)
     End Sub
 
     <Fact>
@@ -116,8 +118,11 @@ Public Class FilterWrapperTests
 
     <Fact>
     Sub PropertyPagesOfAFilterWithoutPagesAreRefused()
-        Assert.False(Working(AddressOf CloseForm, Function() Wrap("Webcam", Formats).ConfigureDevice(DShow_FilterWrapperObject.CDialog_Type_DriverSpecificDialog, FilterCategory.VideoInputDevice)))
+        Dim device = Wrap("Webcam", Formats)
+        Assert.False(Working(AddressOf CloseForm, Function() device.ConfigureDevice(DShow_FilterWrapperObject.CDialog_Type_DriverSpecificDialog, FilterCategory.VideoInputDevice)))
         Assert.Single(Shown)
+        ' The wrapper keeps its moniker.
+        Assert.Equal("640x480@24", device.GetCurrentVideoRes)
     End Sub
 
     <Fact>
