@@ -15,7 +15,7 @@ Module pInvoke
     ''' Returns the first pin that matches both the direction and the category, or Nothing. The
     ''' caller must release the returned pin.
     ''' </summary>
-    Public Function __FindPind(ByRef _filter As IBaseFilter, ByRef PinDir As PinDirection, ByRef PinType As Guid) As IPin
+    Public Function FindPin(ByRef _filter As IBaseFilter, ByRef PinDir As PinDirection, ByRef PinType As Guid) As IPin
         Dim i As IntPtr
         Dim hr As Integer = 0
         Dim pEnum As IEnumPins = Nothing
@@ -218,7 +218,7 @@ Public NotInheritable Class DShow_FilterWrapperObject
 
     End Function
 
-    Private Function __ConfigureResolution() As Boolean
+    Private Function ConfigureResolution() As Boolean
         Dim i As IntPtr
         Dim hr As Integer = 0
         'init neccessary interface and structure
@@ -307,7 +307,7 @@ Public NotInheritable Class DShow_FilterWrapperObject
         ' property pages.
         If CDialogType = DShow_FilterWrapperObject.CDialog_Type_SetResolutionDialog Then
             ' Vai alla configurazione della risoluzione
-            Return Me.__ConfigureResolution
+            Return Me.ConfigureResolution
         End If
 
         ' Controllo dei filtri Generici
