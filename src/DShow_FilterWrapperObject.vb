@@ -178,14 +178,9 @@ Public NotInheritable Class DShow_FilterWrapperObject
         Dim hr As Integer = 0
         'init neccessary interface and structure
         Dim _UnknownInterface As IBaseFilter = Nothing
-        Dim _UnknownPin As IPin
         Dim pConfig As IAMStreamConfig = Nothing
-        _UnknownPin = Nothing
         Dim Vih As New VideoInfoHeader
-        hr = 0
-        Dim tmpMediaType(0) As AMMediaType
         Dim pMediaType As New AMMediaType
-        Dim pEnum As IEnumMediaTypes = Nothing
         Dim ResolutionLabel As String
 
         ' init filter&pin interface with Moniker Object
@@ -209,10 +204,6 @@ Public NotInheritable Class DShow_FilterWrapperObject
 
         Vih = Nothing
 
-        ' Clear Media type array
-        Array.Clear(tmpMediaType, 0, tmpMediaType.Length)
-        tmpMediaType = Nothing
-
         'Return the Current Video Resolution in WidthxHeight@BitCount Format
         Return ResolutionLabel
 
@@ -223,11 +214,9 @@ Public NotInheritable Class DShow_FilterWrapperObject
         Dim hr As Integer = 0
         'init neccessary interface and structure
         Dim _UnknownInterface As IBaseFilter = Nothing
-        Dim _UnknownPin As IPin
+        Dim _UnknownPin As IPin = Nothing
         Dim pConfig As IAMStreamConfig = Nothing
-        _UnknownPin = Nothing
         Dim Vih As New VideoInfoHeader
-        hr = 0
         Dim tmpMediaType(0) As AMMediaType
         Dim pMediaType As New AMMediaType
         Dim pEnum As IEnumMediaTypes = Nothing
@@ -328,7 +317,6 @@ Public NotInheritable Class DShow_FilterWrapperObject
 
         'init neccessary interface and structure
         Dim _UnknownInterface As ISpecifyPropertyPages = Nothing
-        Dim _UnknownObject As IQualityControl = Nothing
         Dim ObjectPointer As Object = Nothing
         Dim _BaseFilter As IBaseFilter = Nothing
         Dim pCaGuid As DsCAUUID = Nothing

@@ -56,10 +56,6 @@ Public Interface ISpecifyPropertyPages
     <PreserveSig> Function GetPages(<Out> ByRef pPages As DsCAUUID) As Integer
 End Interface
 
-<ComImport, Guid("56a868a5-0ad4-11ce-b03a-0020af0ba770"), InterfaceType(ComInterfaceType.InterfaceIsIUnknown)>
-Public Interface IQualityControl
-End Interface
-
 <ComImport, Guid("55272A00-42CB-11CE-8135-00AA004BB851"), InterfaceType(ComInterfaceType.InterfaceIsIUnknown)>
 Public Interface IPropertyBag
     <PreserveSig> Function Read(<MarshalAs(UnmanagedType.LPWStr)> pszPropName As String, <Out, MarshalAs(UnmanagedType.Struct)> ByRef pVar As Object, pErrorLog As IntPtr) As Integer
