@@ -177,17 +177,17 @@ Public NotInheritable Class DShow_FilterWrapperObject
     Public Function GetCurrentVideoRes() As String
         Dim hr As Integer = 0
         'init neccessary interface and structure
-        Dim _UnknownInterface As IBaseFilter = Nothing
+        Dim _BaseFilter As IBaseFilter = Nothing
         Dim pConfig As IAMStreamConfig = Nothing
         Dim Vih As New VideoInfoHeader
         Dim pMediaType As New AMMediaType
         Dim ResolutionLabel As String
 
         ' init filter&pin interface with Moniker Object
-        Ref_Moniker.BindToObject(Nothing, Nothing, GetType(IBaseFilter).GUID, _UnknownInterface)
+        Ref_Moniker.BindToObject(Nothing, Nothing, GetType(IBaseFilter).GUID, _BaseFilter)
         ' The CType throws InvalidCastException if the first capture pin does not expose
         ' IAMStreamConfig. If no capture pin is found, pConfig is Nothing and GetFormat fails.
-        pConfig = CType(DsFindPin.ByCategory(_UnknownInterface, PinCategory.Capture, 0), IAMStreamConfig)
+        pConfig = CType(DsFindPin.ByCategory(_BaseFilter, PinCategory.Capture, 0), IAMStreamConfig)
         'Now get the media type
         hr = pConfig.GetFormat(pMediaType) 'Try to perform the GetFormat method
         DsError.ThrowExceptionForHR(hr)
@@ -198,7 +198,7 @@ Public NotInheritable Class DShow_FilterWrapperObject
 
         'Clean
         ResolutionLabel = CStr(Vih.BmiHeader.Width) & "x" & CStr(Vih.BmiHeader.Height) & "@" & CStr(Vih.BmiHeader.BitCount)
-        Marshal.ReleaseComObject(_UnknownInterface)
+        Marshal.ReleaseComObject(_BaseFilter)
         Marshal.ReleaseComObject(pConfig)
         DsUtils.FreeAMMediaType(pMediaType)
 
@@ -213,8 +213,8 @@ Public NotInheritable Class DShow_FilterWrapperObject
         Dim i As IntPtr
         Dim hr As Integer = 0
         'init neccessary interface and structure
-        Dim _UnknownInterface As IBaseFilter = Nothing
-        Dim _UnknownPin As IPin = Nothing
+        Dim _BaseFilter As IBaseFilter = Nothing
+        Dim _CapturePin As IPin = Nothing
         Dim pConfig As IAMStreamConfig = Nothing
         Dim Vih As New VideoInfoHeader
         Dim tmpMediaType(0) As AMMediaType
@@ -222,8 +222,8 @@ Public NotInheritable Class DShow_FilterWrapperObject
         Dim pEnum As IEnumMediaTypes = Nothing
 
         ' init filter&pin interface with Moniker Object
-        Ref_Moniker.BindToObject(Nothing, Nothing, GetType(IBaseFilter).GUID, _UnknownInterface)
-        pConfig = CType(DsFindPin.ByCategory(_UnknownInterface, PinCategory.Capture, 0), IAMStreamConfig)
+        Ref_Moniker.BindToObject(Nothing, Nothing, GetType(IBaseFilter).GUID, _BaseFilter)
+        pConfig = CType(DsFindPin.ByCategory(_BaseFilter, PinCategory.Capture, 0), IAMStreamConfig)
         'Now get the media type
         hr = pConfig.GetFormat(pMediaType) 'Try to perform the GetFormat method
         DsError.ThrowExceptionForHR(hr)
@@ -242,8 +242,8 @@ Public NotInheritable Class DShow_FilterWrapperObject
         'pMediaType is already set with the current value.
 
         'Now start enum all supported media type
-        _UnknownPin = DsFindPin.ByCategory(_UnknownInterface, PinCategory.Capture, 0)
-        hr = _UnknownPin.EnumMediaTypes(pEnum)
+        _CapturePin = DsFindPin.ByCategory(_BaseFilter, PinCategory.Capture, 0)
+        hr = _CapturePin.EnumMediaTypes(pEnum)
         DsError.ThrowExceptionForHR(hr)
 
         While True
@@ -271,9 +271,9 @@ Public NotInheritable Class DShow_FilterWrapperObject
         End If
 
         'Clean
-        Marshal.ReleaseComObject(_UnknownInterface)
+        Marshal.ReleaseComObject(_BaseFilter)
         Marshal.ReleaseComObject(pConfig)
-        Marshal.ReleaseComObject(_UnknownPin)
+        Marshal.ReleaseComObject(_CapturePin)
         ' The listed media types are freed, but the one stored on the root object.
         For Each mt As AMMediaType In fCDialog.dictM.Values
             If Not mt Is fCDialog.Tag Then DsUtils.FreeAMMediaType(mt)
@@ -316,7 +316,7 @@ Public NotInheritable Class DShow_FilterWrapperObject
         End If
 
         'init neccessary interface and structure
-        Dim _UnknownInterface As ISpecifyPropertyPages = Nothing
+        Dim _PropertyPages As ISpecifyPropertyPages = Nothing
         Dim ObjectPointer As Object = Nothing
         Dim _BaseFilter As IBaseFilter = Nothing
         Dim pCaGuid As DsCAUUID = Nothing
@@ -335,7 +335,7 @@ Public NotInheritable Class DShow_FilterWrapperObject
 
 
         Try
-            Me.Ref_Moniker.BindToObject(Nothing, Nothing, GetType(ISpecifyPropertyPages).GUID, _UnknownInterface)
+            Me.Ref_Moniker.BindToObject(Nothing, Nothing, GetType(ISpecifyPropertyPages).GUID, _PropertyPages)
         Catch
             ' Releasing COM Pointers
             Marshal.ReleaseComObject(_BaseFilter)
@@ -349,16 +349,16 @@ Public NotInheritable Class DShow_FilterWrapperObject
         Catch
             ' Releasing COM Pointers
             Marshal.ReleaseComObject(_BaseFilter)
-            Marshal.ReleaseComObject(_UnknownInterface)
+            Marshal.ReleaseComObject(_PropertyPages)
             Return False
         End Try
 
         ' Show the dialog to update the the User Interface Element 
-        hr = _UnknownInterface.GetPages(pCaGuid)
+        hr = _PropertyPages.GetPages(pCaGuid)
         DsError.ThrowExceptionForHR(hr)
 
         ' Release unmanaged code
-        Marshal.ReleaseComObject(_UnknownInterface)
+        Marshal.ReleaseComObject(_PropertyPages)
 
         sTime = Date.Now
         While DateDiff(DateInterval.Second, sTime, Date.Now) < 1 'Wait at least 1 second
